@@ -4,7 +4,7 @@ Imports System.Web.Security
 Imports Newtonsoft
 Imports Foxtable
 
-Public Module UserCode
+Partial Public Module UserCode
 
 
     Public Function GetWeiXinTicket(ByVal ParamArray Args() As Object) As Object
@@ -281,8 +281,8 @@ Public Module UserCode
                 End If
                 If bottom < tathn Then
                     .Add("btnNext", "下一页", "", "List.htm?page=" & bpw + 1)
-                    .Add("btn1", "查询", "", "filter.htm")
                 End If
+                .Add("btn1", "查询", "", "filter.htm")
             End With
             e.WriteString(wui1.Build)
         End If

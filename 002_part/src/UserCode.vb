@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Foxtable
 
-Public Module UserCode
+Partial Public Module UserCode
     '以下代码初始化时自动执行
     Public Sub Initialize()
         If Not Syscmd.Project.Update(False, False) Then Return
@@ -23,17 +23,19 @@ Public Module UserCode
         ' This is a separate Select, so callback paths also pass through here but match no page.
         Select Case e.path
             Case "logon.htm"
-                Functions.Execute("logon", e)
+                Functions.Execute("WebUIEvent", e)
             Case "exit.htm"
-                Functions.Execute("exit", e)
+                Functions.Execute("WebUIEvent_tc", e)
             Case "default.htm"
-                Functions.Execute("default", e)
+                Functions.Execute("WebUIEvent_zhuce", e)
             Case "filter.htm"
-                Functions.Execute("filter", e)
+                Functions.Execute("WebUIEvent_s", e)
             Case "list.htm"
-                Functions.Execute("list", e)
+                Functions.Execute("WebUIEvent_ssb", e)
             Case "chaxun.htm"
-                Functions.Execute("chaxun", e)
+                Functions.Execute("WebUIEvent_csb", e)
+            Case "addnew"
+                Call New AddNewCls(e).AddNew()
         End Select
     End Sub
 

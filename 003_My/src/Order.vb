@@ -15,7 +15,7 @@ Namespace My
 
 End Namespace
 
-Public Module UserCode
+Partial Public Module UserCode
 
     Public Sub StopHttpServer(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.HttpServer.Close()
