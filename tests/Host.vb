@@ -18,7 +18,31 @@ Public Module Host
         Loop
         Window = Application.OpenForms(0)
         Click("StartHttpServer")
+        For i = 1 To 17
+            Dim stock = DataTables("库存表").AddNew(1)
+            stock("类别") = "五金" : stock("产品名称") = If(i <= 12, "螺丝", "螺母") : stock("期初库存数量") = 10 : stock("入库数量") = i : stock("出库数量") = 3
+            stock.Save()
+        Next
+        Dim user = DataTables("用户").AddNew(1)
+        user("姓名") = "张三" : user("密码") = "pw"
+        user.Save()
     End Sub
+
+    Public Function Sha1(plain As String) As String
+        Return BitConverter.ToString(Security.Cryptography.SHA1.Create.ComputeHash(Text.Encoding.UTF8.GetBytes(plain))).Replace("-", "").ToLower
+    End Function
+
+    Public Function Scalar(sql As String) As Object
+        Return New SQLCommand With {.CommandText = sql}.ExecuteScalar()
+    End Function
+
+    ' A new row of Users, made the current row of the main form's grid.
+    Public Function NewUser(userid As String, Optional department As String = "1") As Foxtable.DataRow
+        Dim user = DataTables("Users").AddNew(1)
+        user("userid") = userid : user("name") = "丙" : user("department") = department
+        OnForm(Sub() Tables("Users").Position = Tables("Users").Find("userid", userid))
+        Return user
+    End Function
 
     Private Sub Background(work As Threading.ThreadStart)
         Call New Threading.Thread(work) With {.IsBackground = True}.Start()

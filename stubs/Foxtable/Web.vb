@@ -167,7 +167,7 @@ Namespace Foxtable
         Private ReadOnly Head As New Text.StringBuilder, Tail As New Text.StringBuilder
 
         Friend Shared Function H(text As String) As String
-            Return Net.WebUtility.HtmlEncode(text)
+            Return Security.SecurityElement.Escape(text)
         End Function
 
         Friend Function Place(Of T As {wPart, New})(parent As String, id As String, html As String) As T

@@ -7,6 +7,7 @@ Public Module QyApi
     Private ReadOnly Menus As New Dictionary(Of String, JToken)
     Private ReadOnly Media As New Dictionary(Of String, Byte())
     Private ReadOnly Latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+    Private ReadOnly Ticket As String = NewId() ' one jsapi_ticket for its whole life
 
     Public Sub Main(args As String())
         Corp = args(1)
@@ -21,7 +22,7 @@ Public Module QyApi
             Dim reply As JObject
             Try
                 reply = Handle(context.Request, body.ToArray)
-            Catch ex As Newtonsoft.Json.JsonReaderException
+            Catch ex As Exception ' what the API cannot read
                 reply = Answer(47001, "data format error")
             End Try
             Dim bytes = Text.Encoding.UTF8.GetBytes(reply.ToString)
@@ -54,12 +55,13 @@ Public Module QyApi
             Return Answer(0, "ok", "access_token", token, "expires_in", 7200)
         End If
         If Not Tokens.Contains(query("access_token")) Then Return Answer(40014, "invalid access_token")
-        Dim json = If(request.HasEntityBody AndAlso Not request.ContentType.StartsWith("multipart"), JObject.Parse(Text.Encoding.UTF8.GetString(body)), Nothing)
+        Dim posted = Text.Encoding.UTF8.GetString(body)
+        Dim json = If(posted = "" OrElse posted.StartsWith("--"), Nothing, JObject.Parse(posted))
         Dim userid = If(json?("userid")?.ToString, query("userid"))
         Dim agentid = query("agentid")
         Select Case path
             Case "get_jsapi_ticket"
-                Return Answer(0, "ok", "ticket", NewId(), "expires_in", 7200)
+                Return Answer(0, "ok", "ticket", Ticket, "expires_in", 7200)
             Case "user/get"
                 If Not Users.ContainsKey(userid) Then Return Answer(60111, "userid not found")
                 Dim user = CType(Users(userid).DeepClone, JObject)
