@@ -42,32 +42,13 @@ Namespace Foxtable
             Return table
         End Function
 
-        ' Writes one added, changed or deleted row to its table; an added row gets its _Identify back.
-        Friend Sub SaveRow(row As System.Data.DataRow)
-            Dim name = row.Table.TableName
-            Dim columns = row.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).Where(Function(c) c <> "_Identify").ToArray
-            Using connection = Connect(), command = connection.CreateCommand
-                Select Case row.RowState
-                    Case DataRowState.Added
-                        command.CommandText = $"INSERT INTO [{name}] ([{String.Join("],[", columns)}]) VALUES ({String.Join(",", columns.Select(Function(c, i) "@p" & i))}); SELECT last_insert_rowid()"
-                    Case DataRowState.Modified
-                        command.CommandText = $"UPDATE [{name}] SET {String.Join(",", columns.Select(Function(c, i) $"[{c}]=@p{i}"))} WHERE _Identify=@id"
-                    Case DataRowState.Deleted
-                        command.CommandText = $"DELETE FROM [{name}] WHERE _Identify=@id"
-                        command.Parameters.AddWithValue("@id", row("_Identify", DataRowVersion.Original))
-                    Case Else
-                        Return
-                End Select
-                If row.RowState <> DataRowState.Deleted Then
-                    For i = 0 To columns.Length - 1
-                        command.Parameters.AddWithValue("@p" & i, row(columns(i)))
-                    Next
-                    command.Parameters.AddWithValue("@id", row("_Identify"))
-                End If
-                Dim id = command.ExecuteScalar()
-                If row.RowState = DataRowState.Added Then row("_Identify") = id
+        ' Writes added, changed and deleted rows to their table; an added row gets its _Identify back.
+        Friend Sub Save(ParamArray rows() As System.Data.DataRow)
+            If rows.Length = 0 Then Return
+            Using connection = Connect(), adapter As New SqliteDataAdapter($"SELECT * FROM [{rows(0).Table.TableName}]", connection), builder As New SqliteCommandBuilder(adapter)
+                AddHandler adapter.RowUpdated, Sub(sender, e) If e.StatementType = StatementType.Insert Then e.Row("_Identify") = New SqliteCommand("SELECT last_insert_rowid()", connection).ExecuteScalar()
+                adapter.Update(rows)
             End Using
-            row.AcceptChanges()
         End Sub
 
         Public ReadOnly Property DataTables(name As String) As DataTable
@@ -151,9 +132,7 @@ Namespace Foxtable
         End Function
 
         Public Sub Save()
-            For Each row In Rows.Cast(Of System.Data.DataRow).ToArray
-                SaveRow(row)
-            Next
+            OO_00oOO.Save(Rows.Cast(Of System.Data.DataRow).ToArray)
         End Sub
     End Class
 
@@ -177,7 +156,7 @@ Namespace Foxtable
         End Property
 
         Public Sub Save()
-            SaveRow(Row)
+            OO_00oOO.Save(Row)
         End Sub
 
         Public Sub Delete()
