@@ -21,8 +21,8 @@ Public Module Host
         For i = 1 To 17
             Dim stock = DataTables("库存表").AddNew(1)
             stock("类别") = "五金" : stock("产品名称") = If(i <= 12, "螺丝", "螺母") : stock("期初库存数量") = 10 : stock("入库数量") = i : stock("出库数量") = 3
-            stock.Save()
         Next
+        DataTables("库存表").Save()
         Dim user = DataTables("用户").AddNew(1)
         user("姓名") = "张三" : user("密码") = "pw"
         user.Save()

@@ -69,7 +69,6 @@ Public Module QyApi
                 Return user
             Case "user/create"
                 If Users.ContainsKey(userid) Then Return Answer(60102, "userid existed")
-                Users(userid) = New JObject From {{"userid", userid}, {"status", 1}}
                 Store(json)
             Case "user/update"
                 If Not Users.ContainsKey(userid) Then Return Answer(60111, "userid not found")
@@ -79,7 +78,7 @@ Public Module QyApi
             Case "user/list"
                 Dim department = query("department_id")
                 Return Answer(0, "ok", "userlist", Users.Values.Where(Function(u) (department = "1" AndAlso query("fetch_child") = "1") OrElse
-                    u("department").Any(Function(d) d.ToString = department)))
+                    u("department")?.Any(Function(d) d.ToString = department) = True))
             Case "menu/get"
                 If Not Menus.ContainsKey(agentid) Then Return Answer(46003, "menu no exist")
                 Return Answer(0, "ok", "menu", Menus(agentid))
@@ -101,7 +100,6 @@ Public Module QyApi
                 Dim lines = New IO.StreamReader(New IO.MemoryStream(Media(mediaId)), Text.Encoding.UTF8).ReadToEnd.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
                 For Each line In lines.Skip(1)
                     Dim f = line.Split(","c)
-                    If Not Users.ContainsKey(f(1)) Then Users(f(1)) = New JObject From {{"userid", f(1)}, {"status", 1}}
                     Store(New JObject From {{"userid", f(1)}, {"name", f(0)}, {"weixinid", f(2)}, {"mobile", f(3)}, {"email", f(4)},
                         {"department", New JArray(f(5).Split(";"c))}, {"position", f(6)}})
                 Next
@@ -112,9 +110,12 @@ Public Module QyApi
         Return Answer(0, "ok")
     End Function
 
-    ' Writes the member's fields; departments are kept as numbers, as the API gives them.
+    ' Writes the member's fields, making a new active member for a new userid; departments are kept as
+    ' numbers, as the API gives them.
     Private Sub Store(fields As JObject)
-        Dim user = Users(fields("userid").ToString)
+        Dim userid = fields("userid").ToString
+        If Not Users.ContainsKey(userid) Then Users(userid) = New JObject From {{"status", 1}}
+        Dim user = Users(userid)
         For Each field In fields.Properties
             user(field.Name) = field.Value
         Next
