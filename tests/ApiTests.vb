@@ -7,6 +7,21 @@ Public Class ApiTests
     End Sub
 
     <Fact>
+    Public Sub AFailedTokenOrTicketIsAskedForAgain()
+        For Each cached In GetType(UserCode).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Where(Function(f) f.Name.StartsWith("$STATIC$"))
+            cached.SetValue(Nothing, Nothing) ' as an hour later, nothing kept
+        Next
+        Dim hosts = Environment.GetEnvironmentVariable("FOXTABLE_HOSTS")
+        For Each down In {"get", "get_"} ' the token and the ticket, then the ticket alone, fail once
+            Environment.SetEnvironmentVariable("FOXTABLE_HOSTS", $"https://qyapi.weixin.qq.com/cgi-bin/{down}=http://127.0.0.1:1/ {hosts}")
+            Assert.ThrowsAny(Of Exception)(Function() Functions.Execute("GetWeiXinTicket", "n1", "100", "http://a/"))
+        Next
+        Environment.SetEnvironmentVariable("FOXTABLE_HOSTS", hosts)
+        Assert.Equal(0, CInt(Api("get_jsapi_ticket")("errcode")))
+        TheTokenIsKeptAndTheTicketSigned()
+    End Sub
+
+    <Fact>
     Public Sub TheServerButtonsStartAndStopTheSite()
         Click("StopHttpServer")
         Assert.Throws(Of Net.WebException)(Function() Page("default.htm"))
@@ -56,12 +71,12 @@ Public Class ApiTests
     <Fact>
     Public Sub ExportAndSyncUsersSendsTheTable()
         Dim jobs = Scalar("SELECT COUNT(*) FROM BatchJob")
-        NewUser("sync1", "1,2")
+        NewUser("sync1", "1,2")("name") = "丙,丁"
         Assert.Null(Click("ExportAndSyncUsers"))
         Assert.Equal(jobs + 1, Scalar("SELECT COUNT(*) FROM BatchJob"))
         Assert.Equal("newuers.csv", Scalar("SELECT FileName FROM Materials ORDER BY _Identify DESC"))
         Dim member = Api("user/get?userid=sync1")
-        Assert.Equal("丙", member("name").ToString)
+        Assert.Equal("丙,丁", member("name").ToString)
         Assert.Equal("[1,2]", HttpFunctions.CompressJson(member("department")))
     End Sub
 

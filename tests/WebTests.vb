@@ -5,7 +5,7 @@ Public Class WebTests
 
     <Fact>
     Public Sub LogonChecksThePasswordAndTheSessionCookies()
-        Assert.Contains("用户名或密码错误", Page("logon.htm", "username=张三&password=x"))
+        Assert.Contains("用户名或密码错误", Page("logon.htm", "username=张三&password=PW"))
         Dim form = Page("logon.htm")
         Assert.Contains("name='password'", form)
         Assert.DoesNotContain("用户名或密码错误", form)

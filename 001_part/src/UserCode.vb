@@ -25,10 +25,10 @@ Partial Public Module UserCode
             oHttp = New Foxtable.HttpClient(CExp(sURL, Functions.Execute("GetQYAccessToken")))
             jason = oHttp.GetData
             If jason = "" Then jason = oHttp.GetData()
-            ticket_time_last = Date.Now
             oJSObject = Newtonsoft.Json.Linq.JObject.Parse(jason)
             If oJSObject("errcode") = "0" Then
                 ticket_last = oJSObject("ticket")
+                ticket_time_last = Date.Now
 
             Else
                 System.Windows.Forms.MessageBox.Show("获取jsapi_ticket,原因:" & vbCrLf & oJSObject.ToString())
@@ -54,12 +54,12 @@ Partial Public Module UserCode
 
             jason = oHttp.GetData
             If jason = "" Then jason = oHttp.GetData()
-            acctok_last = Date.Now()
             Dim oJSObj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jason)
             If Not oJSObj("errcode") Is Nothing AndAlso CStr(oJSObj("errcode")) <> "0" Then
                 System.Windows.Forms.MessageBox.Show("获取access_token失败,原因:" + vbCrLf + oJSObj.ToString())
             Else
                 access_last = oJSObj("access_token")
+                acctok_last = Date.Now()
 
             End If
         End If
@@ -102,7 +102,7 @@ Partial Public Module UserCode
                 oSql.CommandText = "SELECT 姓名,密码 From {用户}"
                 ODt = oSql.ExecuteReader(False)
                 Dim rowView = ODt.SQLFind("姓名 = '" & Replace(oUser, "'", "''") & "'", "", 0)
-                If Not rowView Is Nothing AndAlso rowView("密码") = sPwd Then
+                If Not rowView Is Nothing AndAlso String.Equals(rowView("密码"), sPwd) Then
                     isMatch = True
                 End If
                 If isMatch Then
@@ -213,7 +213,7 @@ Partial Public Module UserCode
         Dim wui As New Foxtable.wui
         If e.path = "exit.htm" Then
             wui.DeleteCookie("username")
-            wui.DeleteCookie("password")
+            wui.DeleteCookie("userid")
             wui.InsertHTML("<meta http-equiv='Refresh' content='0; url=/logon.htm'>")
             e.WriteString(wui.Build)
         End If

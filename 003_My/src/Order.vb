@@ -79,7 +79,7 @@ Partial Public Module UserCode
                     ' written as "1;2" to stay in one column.
                     sb.Append(row(fields(i)).Replace(",", ";"))
                 Else
-                    sb.Append(row(fields(i)))
+                    sb.Append("""" & row(fields(i)).Replace("""", """""") & """")
                 End If
                 If i = fields.Length - 1 Then
                     sb.AppendLine()

@@ -18,9 +18,8 @@ Partial Public Module UserCode
             Dim arr() As String = {"产品", "客户", "数量", "单价", "日期"}
             '检查所有字段是否合法
             For Each s As String In arr
-                ' Only key presence is checked, so empty values pass; the first missing field sets
-                ' the cookie and ends.
-                If Not e.PostValues.ContainsKey(s) Then
+                ' The first missing or empty field sets the cookie and ends.
+                If Not e.PostValues.ContainsKey(s) OrElse e.PostValues(s) = "" Then
                     e.AppendCookie("error", "请输入" & s)
                     Exit Sub
                 End If

@@ -97,12 +97,13 @@ Public Module QyApi
                 Dim mediaId = json("media_id").ToString
                 If Not Media.ContainsKey(mediaId) Then Return Answer(40007, "invalid media_id")
                 ' 姓名,帐号,微信号,手机号,邮箱,所在部门,职位: each line creates or updates a member.
-                Dim lines = New IO.StreamReader(New IO.MemoryStream(Media(mediaId)), Text.Encoding.UTF8).ReadToEnd.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                For Each line In lines.Skip(1)
-                    Dim f = line.Split(","c)
+                Dim csv As New FileIO.TextFieldParser(New IO.MemoryStream(Media(mediaId)), Text.Encoding.UTF8) With {.Delimiters = {","}}
+                csv.ReadLine()
+                Do Until csv.EndOfData
+                    Dim f = csv.ReadFields
                     Store(New JObject From {{"userid", f(1)}, {"name", f(0)}, {"weixinid", f(2)}, {"mobile", f(3)}, {"email", f(4)},
                         {"department", New JArray(f(5).Split(";"c))}, {"position", f(6)}})
-                Next
+                Loop
                 Return Answer(0, "ok", "jobid", NewId())
             Case Else
                 Return Answer(-1, "no such api")
