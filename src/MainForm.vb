@@ -1,5 +1,5 @@
 ''' <summary>
-''' The main form: table Users, the agent id, the menu JSON and a button for each handler of Order.vb.
+''' The main form: table Users, the agent id, the menu JSON and a button for each handler of ButtonHandlers.vb.
 ''' </summary>
 Public Class MainForm
     Inherits Form
