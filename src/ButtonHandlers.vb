@@ -237,9 +237,7 @@ Partial Public Module UserCode
         url = OO_00oOO.CExp(url, token, appid)
         Dim hc As New HttpClient(url)
         hc.Content = json
-        Dim result = hc.GetData
-
-        Dim jobj = JObject.Parse(result)
+        Dim jobj = JObject.Parse(hc.GetData)
 
         If jobj("errcode") = "0" Then
             MessageBox.Show("菜单设置成功!")

@@ -19,13 +19,13 @@ Partial Public Module UserCode
         If (ticket_time_now - ticket_time_last).TotalSeconds > 3600 Then
             Dim sURL As String
             Dim oHttp As Foxtable.HttpClient
-            Dim jason As String = ""
+            Dim json As String
             Dim oJSObject As Newtonsoft.Json.Linq.JObject
             sURL = "https://qyapi.weixin.qq.com/cgi-bin/get_jsapi_ticket?access_token={0}"
             oHttp = New Foxtable.HttpClient(CExp(sURL, Functions.Execute("GetQYAccessToken")))
-            jason = oHttp.GetData
-            If jason = "" Then jason = oHttp.GetData()
-            oJSObject = Newtonsoft.Json.Linq.JObject.Parse(jason)
+            json = oHttp.GetData
+            If json = "" Then json = oHttp.GetData()
+            oJSObject = Newtonsoft.Json.Linq.JObject.Parse(json)
             If oJSObject("errcode") = "0" Then
                 ticket_last = oJSObject("ticket")
                 ticket_time_last = Date.Now
@@ -47,15 +47,15 @@ Partial Public Module UserCode
         Static access_last As String
         Static acctok_last As Date
         If (Date.Now() - acctok_last).TotalSeconds > 3600 Then
-            Dim jason As String
+            Dim json As String
             Dim oHttp As Foxtable.HttpClient
             Dim sURL As String = "https://qyapi.weixin.qq.com/cgi-bin/gettoken?corpid={0}&corpsecret={1}"
             oHttp = New Foxtable.HttpClient(CExp(sURL, corpid, corpsecret))
 
-            jason = oHttp.GetData
-            If jason = "" Then jason = oHttp.GetData()
-            Dim oJSObj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jason)
-            If Not oJSObj("errcode") Is Nothing AndAlso CStr(oJSObj("errcode")) <> "0" Then
+            json = oHttp.GetData
+            If json = "" Then json = oHttp.GetData()
+            Dim oJSObj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(json)
+            If Not oJSObj("errcode") Is Nothing AndAlso oJSObj("errcode") <> "0" Then
                 System.Windows.Forms.MessageBox.Show("获取access_token失败,原因:" + vbCrLf + oJSObj.ToString())
             Else
                 access_last = oJSObj("access_token")
@@ -188,7 +188,6 @@ Partial Public Module UserCode
         Dim oDt As Foxtable.DataTable
         oSql = New Foxtable.SQLCommand
         oSql.ConnectionName = "QYWX"
-        oSql.CommandText = "Select Count(*) From {库存表}"
         oSql.CommandText = "Select 类别,库存编码,产品名称,规格,单位,备注,(期初库存数量+入库数量-出库数量)AS 库存数量 From 库存表  "
         oDt = oSql.ExecuteReader(False)
         If e.path = "filter.htm" Then
@@ -247,11 +246,11 @@ Partial Public Module UserCode
     Public Function WebUIEvent_ssb(ByVal ParamArray Args() As Object) As Object
         Dim e As Foxtable.RequestEventArgs = Args(0)
 
-        Dim bpw = 0                                                 '当前页
-        Dim bpwc = 15                                               '每页个数
+        Dim page = 0                                                '当前页
+        Dim pageSize = 15                                           '每页个数
         Dim top As Integer
         Dim bottom As Integer
-        Dim tathn As Integer
+        Dim total As Integer
 
         Dim wui1 As Foxtable.wui
         Dim oSql As Foxtable.SQLCommand
@@ -259,16 +258,16 @@ Partial Public Module UserCode
         If e.path = "list.htm" Then
 
             If e.GetValues.ContainsKey("page") Then                 '获取传入的页码数
-                Integer.TryParse(e.GetValues("page"), bpw)
+                Integer.TryParse(e.GetValues("page"), page)
 
             End If
-            top = bpw * bpwc + 1                                    '记录开始顺序
-            bottom = (bpw + 1) * bpwc                               '记录结束顺序
+            top = page * pageSize + 1                               '记录开始顺序
+            bottom = (page + 1) * pageSize                          '记录结束顺序
 
             oSql = New Foxtable.SQLCommand
             oSql.ConnectionName = "QYWX"
             oSql.CommandText = "Select Count(*) From {库存表}"
-            tathn = oSql.ExecuteScalar
+            total = oSql.ExecuteScalar
             oSql.CommandText = "Select * From (Select Row_Number() Over(Order By [类别]) As [NO.],  类别,库存编码,产品名称,规格,单位,备注,(期初库存数量+入库数量-出库数量)AS 库存数量 From 库存表) As a  "
             oSql.CommandText = oSql.CommandText + "  Where [NO.]>= " & top & " And [NO.] <= " & bottom
             oDt = oSql.ExecuteReader(False)
@@ -276,11 +275,11 @@ Partial Public Module UserCode
             wui1.AddPageTitle("", "ph1", "库存明细", "")
             wui1.AddTable("", "Table1").CreateFromDataTable(oDt, False, "", "", "类别", "库存编码", "产品名称", "规格", "单位", "备注", "库存数量")
             With wui1.AddButtonGroup("", "btg2", False)
-                If bpw > 0 Then
-                    .Add("btnPrev", "上一页", "", "List.htm?page=" & bpw - 1)
+                If page > 0 Then
+                    .Add("btnPrev", "上一页", "", "List.htm?page=" & page - 1)
                 End If
-                If bottom < tathn Then
-                    .Add("btnNext", "下一页", "", "List.htm?page=" & bpw + 1)
+                If bottom < total Then
+                    .Add("btnNext", "下一页", "", "List.htm?page=" & page + 1)
                 End If
                 .Add("btn1", "查询", "", "filter.htm")
             End With
